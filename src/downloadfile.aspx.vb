@@ -20,7 +20,7 @@ Partial Public Class Inventory_DownloadFile
         Me.Page.Response.Clear()
         Dim file_url As String = ""
 
-        file_url = Server.MapPath("~/App_Data//" + Request.QueryString("file_folder") + "/" + Request.QueryString("file_name"))
+        file_url = Path.GetFullPath(Server.MapPath("~/App_Data//" + Request.QueryString("file_folder") + "/" + Request.QueryString("file_name")))
 
         ' The trailing separator keeps a sibling folder such as App_Data2 from passing the prefix
         ' test.
