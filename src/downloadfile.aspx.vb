@@ -23,13 +23,13 @@ Partial Public Class Inventory_DownloadFile
         ' The trailing separator keeps a sibling folder such as App_Data2 from passing the prefix
         ' test.
         Dim data_root As String = Server.MapPath("~/App_Data").TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
-        Dim strInfo As Boolean = False
+        Dim downloaded As Boolean = False
         ' Anything mapping outside App_Data is never sent and gets the error message.
         If file_url.StartsWith(data_root, StringComparison.OrdinalIgnoreCase) Then
-            strInfo = CLRUtility.Utilitys.ResponseDownloadFile(Me.Page.Request, Me.Page.Response, Request.QueryString("file_name"), file_url, 1024000L)
+            downloaded = CLRUtility.Utilitys.ResponseDownloadFile(Me.Page.Request, Me.Page.Response, Request.QueryString("file_name"), file_url, 1024000L)
         End If
 
-        If strInfo = False Then
+        If downloaded = False Then
             Response.Write("Downloading Error!")
         End If
 
