@@ -18,7 +18,7 @@ Partial Public Class Inventory_DownloadFile
     End Property
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         Me.Page.Response.Clear()
-        Dim file_url As String = Path.GetFullPath(Server.MapPath("~/App_Data//" + Request.QueryString("file_folder") + "/" + Request.QueryString("file_name")))
+        Dim file_url As String = Path.GetFullPath(Server.MapPath("~/App_Data/" + Request.QueryString("file_folder") + "/" + Request.QueryString("file_name")))
 
         ' The trailing separator keeps a sibling folder such as App_Data2 from passing the prefix
         ' test.
